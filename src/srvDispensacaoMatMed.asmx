@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="srvDispensacaoMatMed.asmx.vb" Class="DispensacaoWS.srvDispensacaoMatMed" %>
