@@ -1,8 +1,10 @@
 ''' <summary>
-''' Chama os metodos web de srvDispensacaoMatMed como o host os chama, em pt-BR como no Web.config.
+''' Chama os metodos web de srvDispensacaoMatMed como o host os chama, em pt-BR como no Web.config,
+''' com o stand-in de smart.ucom_invoke_function (stubs/dados.txt) ao lado de DispensacaoWS.dll.
 ''' </summary>
 Public Class srvDispensacaoMatMedTests
 
+    Private Const Dia As String = "16/12/2026", Hora As String = "10:00"
     Private ReadOnly servico As New srvDispensacaoMatMed
 
     Public Sub New()
@@ -27,6 +29,72 @@ Public Class srvDispensacaoMatMedTests
     <Fact>
     Public Sub getImpressora_ListaAsImpressorasESair()
         Assert.Equal({"IMPRESSORA 1", "IMPRESSORA 2", "SAIR"}, Coluna(servico.getImpressora(1), "IMPRESSORA"))
+    End Sub
+
+    <Fact>
+    Public Sub getUsuario_DaLoginENomeDaMatricula()
+        Dim usuario = servico.getUsuario("123")
+        Assert.Equal({"jsilva"}, Coluna(usuario, "USUARIO_IDENT"))
+        Assert.Equal({"JOSE DA SILVA"}, Coluna(usuario, "USUARIO_NOME"))
+    End Sub
+
+    <Fact>
+    Public Sub getUsuario_MatriculaDesconhecidaEFalha()
+        Assert.Contains("999", Assert.ThrowsAny(Of Exception)(Function() servico.getUsuario("999")).Message)
+    End Sub
+
+    <Fact>
+    Public Sub getAlmoxarifado_ListaOsDoUsuario()
+        Assert.Equal({"FARMACIA CENTRAL", "FARMACIA SATELITE"}, Coluna(servico.getAlmoxarifado("jsilva"), "ALMOX_DESC"))
+    End Sub
+
+    <Fact>
+    Public Sub getUnidades_ContaPacientesComItensNoHorario()
+        Assert.Equal({"10", "UTI ADULTO", "2"}, servico.getUnidades("1", Dia, Hora, "PACIENTE").Tables(0).Rows(0).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub getPacientes_ListaLiberadosEEmSeparacaoPorQuartoLeito()
+        Assert.Equal({"2001", "1001"}, Coluna(servico.getPacientes(1, 10, Dia, Hora, "TODOS"), "MTCAB_ID"))
+    End Sub
+
+    <Fact>
+    Public Sub setBloqueiaPaciente_PoeEmSeparacao()
+        Assert.DoesNotContain("3001", Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID"))
+        Assert.Equal("", servico.setBloqueiaPaciente(3001))
+        Assert.Contains("3001", Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID"))
+    End Sub
+
+    <Fact>
+    Public Sub setLiberaPaciente_Libera()
+        Assert.DoesNotContain("4001", Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID"))
+        Assert.Equal("", servico.setLiberaPaciente(4001))
+        Assert.Contains("4001", Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID"))
+        Assert.Contains("9001", servico.setLiberaPaciente(9001))
+    End Sub
+
+    <Fact>
+    Public Sub getGrupoItem_ContaItensDevidosPorGrupo()
+        Dim grupos = servico.getGrupoItem(1001, 1, Dia, Hora, 10)
+        Assert.Equal({"TODOS", "NORMAL", "MATERIAL"}, Coluna(grupos, "GRUPO"))
+        Assert.Equal({"3", "2", "1"}, Coluna(grupos, "QTDE_ITENS"))
+    End Sub
+
+    <Fact>
+    Public Sub getItensPaciente_ListaItensDevidosDoAlmoxarifadoPorLocalizacao()
+        Dim itens = servico.getItensPaciente(1001, 1, Dia, Hora, 10, "TODOS")
+        Assert.Equal({"2", "1"}, Coluna(itens, "MTITEM_ID"))
+        Assert.Equal({"DIPIRONA 500MG", "SERINGA 5ML"}, Coluna(itens, "PRODE_DESC"))
+        Assert.Equal({"16/12/2026 08:00:00", "16/12/2026 08:00:00"}, Coluna(itens, "DATAHORA_APRAZ"))
+        Assert.Equal({"7"}, Coluna(servico.getItensPaciente(2001, 1, Dia, Hora, 10, "MATERIAL"), "MTITEM_ID"))
+    End Sub
+
+    <Fact>
+    Public Sub getValidaCodigoBarras_DaLoteEEstoqueDoAlmoxarifado()
+        Dim produto = servico.getValidaCodigoBarras(1, "7891000300011", 1)
+        Assert.Equal({"P300", "31/01/2027", "LF300", "LH300"}, {produto.codigo, produto.dataValidade, produto.loteFornecedor, produto.loteHospital})
+        Assert.Equal(10.0, produto.qtdeEstoque)
+        Assert.ThrowsAny(Of Exception)(Function() servico.getValidaCodigoBarras(1, "7891000300011", 2))
     End Sub
 
 End Class
