@@ -482,7 +482,29 @@ Public Class srvDispensacaoMatMed
     <WebMethod(Description:="Metodo para validar dispensacao: verificar qtde dispensada, saldo, lote, grava log dos itens dispensados.")> _
     Public Function setFinalizarDispensacao(ds As DataSet, codUsuario As String) As DataSet
         Dim depRet As DataSet = New DataSet
+        Dim sItens As String = String.Empty
 
+        For Each dr As DataRow In ds.Tables(0).Rows
+            sItens &= dr("MTCAB_ID") & "|" & dr("MTITEM_ID") & "|" & dr("PROD_COD") & "|" & dr("ALMOX_COD") & "|" & _
+                      dr("MTITEM_QTDEDISP") & "|" & dr("LOTE_HOSP") & "§"
+        Next
+
+        Dim obj = CreatePbObject("setFinalizarDispensacao", _
+                                 "login", codUsuario, _
+                                 "lstItens", sItens)
+        Dim msgErro As String = obj.Get("msgErro")
+        If msgErro <> String.Empty Then Throw New Exception(msgErro)
+
+        Dim dtRetorno As DataTable = New DataTable("Table")
+        dtRetorno.Columns.Add("MTITEM_ID", Type.GetType("System.String"))
+        dtRetorno.Columns.Add("MENSAGEM", Type.GetType("System.String"))
+
+        Dim sDados As String = obj.Get("lstItens")
+        For Each sItem As String In sDados.Split("§")
+            If sItem.Trim <> String.Empty Then dtRetorno.Rows.Add(sItem.Split("|"))
+        Next
+
+        depRet.Tables.Add(dtRetorno)
         Return depRet
     End Function
 

@@ -103,6 +103,13 @@ Public Class ucom_invoke_function
                 Dim l = lotes.Find(Function(x) x.CodBarras = Param("codBarras") AndAlso x.Almox = Param("codAlmox"))
                 If l Is Nothing Then Return "Codigo de barras nao encontrado no almoxarifado " & Param("codAlmox") & ": " & Param("codBarras")
                 saida("produto") = String.Join("|", l.Produto, l.Validade, l.LoteForn, l.Estoque, l.LoteHosp)
+            Case "setFinalizarDispensacao"
+                If Not usuarios.Exists(Function(x) x.Login = Param("login")) Then Return "Usuario nao cadastrado: " & Param("login")
+                saida("lstItens") = ""
+                For Each linha In Param("lstItens").Split({"§"c}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim c = linha.Split("|"c)
+                    saida("lstItens") &= c(1) & "|" & Dispensa(c) & "§"
+                Next
             Case Else
                 Return "Metodo desconhecido: " & metodo
         End Select
@@ -125,6 +132,23 @@ Public Class ucom_invoke_function
     ''' </summary>
     Private Function Pacientes(ByVal cenCusto As String, ByVal grupo As String) As IEnumerable(Of Prescricao)
         Return From x In prescricoes Where x.CenCusto = cenCusto AndAlso (x.Status = 2 OrElse x.Status = 3) AndAlso Devidos(x, grupo).Any()
+    End Function
+
+    ''' <summary>
+    ''' Dispenses one item, MTCAB_ID|MTITEM_ID|PROD_COD|ALMOX_COD|quantity now|LOTE_HOSP: returns why it is refused, or ""
+    ''' when the quantity was added to what was dispensed and taken off the lot's stock.
+    ''' </summary>
+    Private Shared Function Dispensa(ByVal c As String()) As String
+        Dim qtde = CDbl(c(4))
+        Dim item = itens.Find(Function(i) i.Prescricao.Id = c(0) AndAlso i.Id = c(1))
+        Dim l = lotes.Find(Function(x) x.LoteHosp = c(5) AndAlso x.Produto = c(2) AndAlso x.Almox = c(3))
+        If item Is Nothing Then Return "Item " & c(1) & " nao encontrado na prescricao " & c(0)
+        If l Is Nothing Then Return "Lote " & c(5) & " nao e do produto " & c(2) & " no almoxarifado " & c(3)
+        If qtde > l.Estoque Then Return "Quantidade maior que o estoque do lote " & c(5) & ": " & l.Estoque
+        If item.QtdeDisp + qtde > item.Qtde Then Return "Quantidade alem da prescrita: faltam " & (item.Qtde - item.QtdeDisp)
+        item.QtdeDisp += qtde
+        l.Estoque -= qtde
+        Return ""
     End Function
 
     Private Function Param(ByVal nome As String) As String

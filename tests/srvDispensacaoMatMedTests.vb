@@ -15,6 +15,23 @@ Public Class srvDispensacaoMatMedTests
         Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(nome))).ToArray
     End Function
 
+    ''' <summary>
+    ''' Os itens de getItensPaciente como o app os devolve: so os dispensados, com a quantidade de agora e o lote lido.
+    ''' </summary>
+    Private Function Dispensados(mtcabid As Integer, ParamArray itens() As (Id As Integer, Qtde As Decimal, Lote As String)) As DataSet
+        Dim ds = servico.getItensPaciente(mtcabid, 1, Dia, Hora, 10, "TODOS")
+        For Each r In ds.Tables(0).Select()
+            Dim item = itens.FirstOrDefault(Function(i) i.Id = CInt(r("MTITEM_ID")))
+            If item.Lote Is Nothing Then
+                ds.Tables(0).Rows.Remove(r)
+            Else
+                r("MTITEM_QTDEDISP") = item.Qtde
+                r("LOTE_HOSP") = item.Lote
+            End If
+        Next
+        Return ds
+    End Function
+
     <Fact>
     Public Sub getDataHora_DaDataEHoraDoServidor()
         Dim dataHora = Date.ParseExact(servico.getDataHora(), "dd/MM/yyyy;HH:mm", Nothing)
@@ -95,6 +112,26 @@ Public Class srvDispensacaoMatMedTests
         Assert.Equal({"P300", "31/01/2027", "LF300", "LH300"}, {produto.codigo, produto.dataValidade, produto.loteFornecedor, produto.loteHospital})
         Assert.Equal(10.0, produto.qtdeEstoque)
         Assert.ThrowsAny(Of Exception)(Function() servico.getValidaCodigoBarras(1, "7891000300011", 2))
+    End Sub
+
+    <Fact>
+    Public Sub setFinalizarDispensacao_DispensaOQueOLoteTem()
+        Dim resposta = servico.setFinalizarDispensacao(Dispensados(2001, (6, 1D, "LH100"), (7, 3D, "LH200")), "jsilva")
+        Assert.Equal({"6", "7"}, Coluna(resposta, "MTITEM_ID"))
+        Dim mensagens = Coluna(resposta, "MENSAGEM")
+        Assert.Equal("", mensagens(0))
+        Assert.Contains("estoque do lote LH200", mensagens(1))
+        Assert.Equal(49.0, servico.getValidaCodigoBarras(1, "7891000100017", 1).qtdeEstoque)
+        Assert.Equal({"1"}, Coluna(servico.getItensPaciente(2001, 1, Dia, Hora, 10, "NORMAL"), "MTITEM_QTDEDISP"))
+    End Sub
+
+    <Fact>
+    Public Sub setFinalizarDispensacao_RecusaLoteDeOutroProdutoQuantidadeAlemDaPrescritaEUsuarioDesconhecido()
+        Dim ds = Dispensados(2001, (6, 10D, "LH100"), (8, 1D, "LH100"))
+        Dim mensagens = Coluna(servico.setFinalizarDispensacao(ds, "jsilva"), "MENSAGEM")
+        Assert.Contains("alem da prescrita", mensagens(0))
+        Assert.Contains("nao e do produto P300", mensagens(1))
+        Assert.Contains("ninguem", Assert.ThrowsAny(Of Exception)(Function() servico.setFinalizarDispensacao(ds, "ninguem")).Message)
     End Sub
 
 End Class
