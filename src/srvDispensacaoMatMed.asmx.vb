@@ -512,6 +512,30 @@ Public Class srvDispensacaoMatMed
     Public Function setGeraEtiqueta(ByVal impressora As String, ByVal descUnidade As String, ByVal passagem As String, ByVal paciente As String, _
                                     ByVal quartoLeito As String, ByVal dsDispensados As DataSet) As String
         Dim msgErro As String = ""
+        Dim sEtiqueta As String
+        Dim linha As Integer = 230
+
+        Try
+            sEtiqueta = "N" & vbCrLf & _
+                        "A20,10,0,3,1,1,N,""" & descUnidade & """" & vbCrLf & _
+                        "A20,40,0,3,1,1,N,""" & paciente & """" & vbCrLf & _
+                        "A20,70,0,3,1,1,N,""" & quartoLeito & """" & vbCrLf & _
+                        "A20,100,0,3,1,1,N,""" & passagem & """" & vbCrLf & _
+                        "B20,130,0,1,2,4,60,B,""" & passagem & """" & vbCrLf
+
+            For Each dr As DataRow In dsDispensados.Tables(0).Rows
+                sEtiqueta &= "A20," & linha & ",0,2,1,1,N,""" & dr("MTITEM_QTDEDISP") & " " & dr("PRODE_DESC") & """" & vbCrLf
+                linha += 25
+            Next
+            sEtiqueta &= "P1" & vbCrLf
+
+            Dim caminho As String = System.Configuration.ConfigurationManager.AppSettings(impressora)
+            If caminho Is Nothing Then Throw New Exception("Impressora nao configurada: " & impressora)
+            IO.File.WriteAllText(caminho, sEtiqueta)
+
+        Catch ex As Exception
+            msgErro = ex.Message
+        End Try
 
         Return msgErro
     End Function

@@ -134,4 +134,21 @@ Public Class srvDispensacaoMatMedTests
         Assert.Contains("ninguem", Assert.ThrowsAny(Of Exception)(Function() servico.setFinalizarDispensacao(ds, "ninguem")).Message)
     End Sub
 
+    <Fact>
+    Public Sub setGeraEtiqueta_EscreveEtiquetaEplNaImpressora()
+        Dim ds = Dispensados(1001, (2, 2D, "LH100"), (1, 1D, "LH200"))
+        Assert.Equal("", servico.setGeraEtiqueta("IMPRESSORA 2", "UTI ADULTO", "P0001", "MARIA SOUZA", "102-A", ds))
+        Dim linhas = IO.File.ReadAllLines("impressora2.epl")
+        Assert.Equal("N", linhas.First)
+        Assert.Contains("B20,130,0,1,2,4,60,B,""P0001""", linhas)
+        Assert.Equal({"A20,230,0,2,1,1,N,""2 DIPIRONA 500MG""", "A20,255,0,2,1,1,N,""1 SERINGA 5ML""", "P1"}, linhas.Skip(6))
+    End Sub
+
+    <Fact>
+    Public Sub setGeraEtiqueta_ImpressoraSemConfiguracaoOuCaminhoInvalidoDaMensagem()
+        Dim ds = Dispensados(1001, (2, 2D, "LH100"))
+        Assert.Contains("SAIR", servico.setGeraEtiqueta("SAIR", "UTI ADULTO", "P0001", "MARIA SOUZA", "102-A", ds))
+        Assert.NotEqual("", servico.setGeraEtiqueta("IMPRESSORA 1", "UTI ADULTO", "P0001", "MARIA SOUZA", "102-A", ds))
+    End Sub
+
 End Class
