@@ -75,18 +75,22 @@ Public Class srvDispensacaoMatMedTests
         Assert.Equal({"2001", "1001"}, Coluna(servico.getPacientes(1, 10, Dia, Hora, "TODOS"), "MTCAB_ID"))
     End Sub
 
+    Private Function PacientesDaUnidade20() As String()
+        Return Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID")
+    End Function
+
     <Fact>
     Public Sub setBloqueiaPaciente_PoeEmSeparacao()
-        Assert.DoesNotContain("3001", Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID"))
+        Assert.DoesNotContain("3001", PacientesDaUnidade20())
         Assert.Equal("", servico.setBloqueiaPaciente(3001))
-        Assert.Contains("3001", Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID"))
+        Assert.Contains("3001", PacientesDaUnidade20())
     End Sub
 
     <Fact>
     Public Sub setLiberaPaciente_Libera()
-        Assert.DoesNotContain("4001", Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID"))
+        Assert.DoesNotContain("4001", PacientesDaUnidade20())
         Assert.Equal("", servico.setLiberaPaciente(4001))
-        Assert.Contains("4001", Coluna(servico.getPacientes(1, 20, Dia, Hora, "TODOS"), "MTCAB_ID"))
+        Assert.Contains("4001", PacientesDaUnidade20())
         Assert.Contains("9001", servico.setLiberaPaciente(9001))
     End Sub
 
