@@ -204,7 +204,7 @@ Public Class srvDispensacaoMatMed
             dtPacientes.Columns.Add("DATAHORA_APRAZ", Type.GetType("System.String"))
             dtPacientes.AcceptChanges()
 
-            Util.LOGWriter.EscreveLOG("C:\LOG\Teste.txt", obj.Get("lstPacientes"))
+            Util.LOGWriter.EscreveLOG("C:\LOG\Teste.txt", "getItensPaciente")
 
             sDados = obj.Get("lstPacientes")
 
@@ -220,7 +220,7 @@ Public Class srvDispensacaoMatMed
 
                             dtRow("MTCAB_ID") = CDbl(aDados(0))
                             dtRow("MTITEM_ID") = aDados(1)
-                            dtRow("MTITEM_HORARIO") = CDate(aDados(2)).ToLongDateString
+                            dtRow("MTITEM_HORARIO") = CDate(aDados(2))
                             dtRow("MTITEM_QTDE") = CDbl(aDados(3))
                             dtRow("MTITEM_QTDEDISP") = CDbl(aDados(4))
                             dtRow("PROD_COD") = aDados(5)

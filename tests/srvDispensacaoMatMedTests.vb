@@ -103,10 +103,13 @@ Public Class srvDispensacaoMatMedTests
 
     <Fact>
     Public Sub getItensPaciente_ListaItensDevidosDoAlmoxarifadoPorLocalizacao()
+        IO.File.Delete("C:\LOG\Teste.txt")
         Dim itens = servico.getItensPaciente(1001, 1, Dia, Hora, 10, "TODOS")
+        Assert.DoesNotContain("DIPIRONA", IO.File.ReadAllText("C:\LOG\Teste.txt"))
         Assert.Equal({"2", "1"}, Coluna(itens, "MTITEM_ID"))
         Assert.Equal({"DIPIRONA 500MG", "SERINGA 5ML"}, Coluna(itens, "PRODE_DESC"))
         Assert.Equal({"16/12/2026 08:00:00", "16/12/2026 08:00:00"}, Coluna(itens, "DATAHORA_APRAZ"))
+        Assert.Equal({"16/12/2026 08:00:00", "16/12/2026 08:00:00"}, Coluna(itens, "MTITEM_HORARIO"))
         Assert.Equal({"7"}, Coluna(servico.getItensPaciente(2001, 1, Dia, Hora, 10, "MATERIAL"), "MTITEM_ID"))
     End Sub
 
