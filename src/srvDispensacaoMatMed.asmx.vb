@@ -378,19 +378,17 @@ Public Class srvDispensacaoMatMed
 
                 For i As Integer = 0 To aCabecalho.Length - 1
                     If aCabecalho(i).Trim <> String.Empty Then
-                        If aCabecalho(i).Trim <> String.Empty Then
-                            aDados = aCabecalho(i).Split("|")
+                        aDados = aCabecalho(i).Split("|")
 
-                            If aDados.Length > 0 Then
-                                Dim dtRow As DataRow = dtRetorno.NewRow
+                        If aDados.Length > 0 Then
+                            Dim dtRow As DataRow = dtRetorno.NewRow
 
-                                dtRow("CENCUSTO_COD") = aDados(0)
-                                dtRow("CENCUSTO_DESC") = aDados(1)
-                                dtRow("QTDE_PACIENTE") = CDbl(aDados(2))
+                            dtRow("CENCUSTO_COD") = aDados(0)
+                            dtRow("CENCUSTO_DESC") = aDados(1)
+                            dtRow("QTDE_PACIENTE") = CDbl(aDados(2))
 
-                                dtRetorno.Rows.Add(dtRow)
-                                dtRow.AcceptChanges()
-                            End If
+                            dtRetorno.Rows.Add(dtRow)
+                            dtRow.AcceptChanges()
                         End If
                     End If
                 Next
