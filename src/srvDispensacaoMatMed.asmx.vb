@@ -479,7 +479,7 @@ Public Class srvDispensacaoMatMed
 
     <WebMethod(Description:="Metodo para validar dispensacao: verificar qtde dispensada, saldo, lote, grava log dos itens dispensados.")> _
     Public Function setFinalizarDispensacao(ds As DataSet, codUsuario As String) As DataSet
-        Dim depRet As DataSet = New DataSet
+        Dim retorno As DataSet = New DataSet
         Dim sItens As String = String.Empty
 
         For Each dr As DataRow In ds.Tables(0).Rows
@@ -502,8 +502,8 @@ Public Class srvDispensacaoMatMed
             If sItem.Trim <> String.Empty Then dtRetorno.Rows.Add(sItem.Split("|"))
         Next
 
-        depRet.Tables.Add(dtRetorno)
-        Return depRet
+        retorno.Tables.Add(dtRetorno)
+        Return retorno
     End Function
 
     <WebMethod(Description:="Gera etiqueta com codigo de barras Zebra EPL")> _
