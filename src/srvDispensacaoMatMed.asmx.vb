@@ -178,31 +178,31 @@ Public Class srvDispensacaoMatMed
         If msgErro <> String.Empty Then Throw New Exception(msgErro)
 
         retorno = New DataSet
-        Dim dtPacientes As DataTable
+        Dim dtItens As DataTable
         Dim sDados As String
         Dim aDados() As String
         Dim aCabecalho() As String
 
         Try
-            dtPacientes = New DataTable("Table")
-            dtPacientes.Columns.Add("MTCAB_ID", Type.GetType("System.Decimal"))
-            dtPacientes.Columns.Add("MTITEM_ID", Type.GetType("System.Decimal"))
-            dtPacientes.Columns.Add("MTITEM_HORARIO", Type.GetType("System.DateTime"))
-            dtPacientes.Columns.Add("MTITEM_QTDE", Type.GetType("System.Double"))
-            dtPacientes.Columns.Add("MTITEM_QTDEDISP", Type.GetType("System.Decimal"))
-            dtPacientes.Columns.Add("PROD_COD", Type.GetType("System.String"))
-            dtPacientes.Columns.Add("ALMOX_COD", Type.GetType("System.Decimal"))
-            dtPacientes.Columns.Add("CENTROCUSTO_COD", Type.GetType("System.Decimal"))
-            dtPacientes.Columns.Add("PRODE_DESC", Type.GetType("System.String"))
-            dtPacientes.Columns.Add("PRODE_CBARRA", Type.GetType("System.Decimal"))
-            dtPacientes.Columns.Add("PRODCLAS_COD", Type.GetType("System.Decimal"))
-            dtPacientes.Columns.Add("PRODGRUPO_COD", Type.GetType("System.String"))
-            dtPacientes.Columns.Add("EMPRESA_COD", Type.GetType("System.Decimal"))
-            dtPacientes.Columns.Add("ESTQ_LOCALIZACAO", Type.GetType("System.String"))
-            dtPacientes.Columns.Add("APRES_DESC", Type.GetType("System.String"))
-            dtPacientes.Columns.Add("LOTE_HOSP", Type.GetType("System.String"))
-            dtPacientes.Columns.Add("DATAHORA_APRAZ", Type.GetType("System.String"))
-            dtPacientes.AcceptChanges()
+            dtItens = New DataTable("Table")
+            dtItens.Columns.Add("MTCAB_ID", Type.GetType("System.Decimal"))
+            dtItens.Columns.Add("MTITEM_ID", Type.GetType("System.Decimal"))
+            dtItens.Columns.Add("MTITEM_HORARIO", Type.GetType("System.DateTime"))
+            dtItens.Columns.Add("MTITEM_QTDE", Type.GetType("System.Double"))
+            dtItens.Columns.Add("MTITEM_QTDEDISP", Type.GetType("System.Decimal"))
+            dtItens.Columns.Add("PROD_COD", Type.GetType("System.String"))
+            dtItens.Columns.Add("ALMOX_COD", Type.GetType("System.Decimal"))
+            dtItens.Columns.Add("CENTROCUSTO_COD", Type.GetType("System.Decimal"))
+            dtItens.Columns.Add("PRODE_DESC", Type.GetType("System.String"))
+            dtItens.Columns.Add("PRODE_CBARRA", Type.GetType("System.Decimal"))
+            dtItens.Columns.Add("PRODCLAS_COD", Type.GetType("System.Decimal"))
+            dtItens.Columns.Add("PRODGRUPO_COD", Type.GetType("System.String"))
+            dtItens.Columns.Add("EMPRESA_COD", Type.GetType("System.Decimal"))
+            dtItens.Columns.Add("ESTQ_LOCALIZACAO", Type.GetType("System.String"))
+            dtItens.Columns.Add("APRES_DESC", Type.GetType("System.String"))
+            dtItens.Columns.Add("LOTE_HOSP", Type.GetType("System.String"))
+            dtItens.Columns.Add("DATAHORA_APRAZ", Type.GetType("System.String"))
+            dtItens.AcceptChanges()
 
             Util.LOGWriter.EscreveLOG("C:\LOG\Teste.txt", "getItensPaciente")
 
@@ -216,7 +216,7 @@ Public Class srvDispensacaoMatMed
                         aDados = aCabecalho(i).Split("|")
 
                         If aDados.Length > 0 Then
-                            Dim dtRow As DataRow = dtPacientes.NewRow
+                            Dim dtRow As DataRow = dtItens.NewRow
 
                             dtRow("MTCAB_ID") = CDbl(aDados(0))
                             dtRow("MTITEM_ID") = aDados(1)
@@ -236,14 +236,14 @@ Public Class srvDispensacaoMatMed
                             dtRow("LOTE_HOSP") = ""
                             dtRow("DATAHORA_APRAZ") = CDate(aDados(2)).ToString("d/M/yyyy HH:mm:ss")
 
-                            dtPacientes.Rows.Add(dtRow)
+                            dtItens.Rows.Add(dtRow)
                             dtRow.AcceptChanges()
                         End If
                     End If
                 Next
             End If
 
-            retorno.Tables.Add(dtPacientes)
+            retorno.Tables.Add(dtItens)
 
         Catch ex As Exception
             Throw ex
