@@ -540,14 +540,14 @@ Public Class srvDispensacaoMatMed
 
     <WebMethod(Description:="Libera o paciente alterando o status para (2) liberado.")> _
     Public Function setLiberaPaciente(ByVal mtcabID As Integer) As String
-        Dim mtcab As String = ""
+        Dim num As String = ""
         Dim serie As String = ""
         Dim len As Long = mtcabID.ToString.Length
-        mtcab = mtcabID.ToString.Substring(0, len - 3)
+        num = mtcabID.ToString.Substring(0, len - 3)
         serie = mtcabID.ToString.Substring(len - 3)
         Dim obj = CreatePbObject("setLiberaPaciente", _
                                  "serie", serie, _
-                                 "num", mtcab)
+                                 "num", num)
         Dim msgErro As String = obj.Get("msgErro")
         Return msgErro
     End Function
